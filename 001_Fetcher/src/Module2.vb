@@ -144,6 +144,9 @@ req:
             Dim pert As Integer = 0
             Do While lenCurrent > 0
                 fs.Write(myDataBuffer, 0, lenCurrent)
+                ' count includes bytes written by earlier attempts, so progress stays relative to
+                ' the whole file.
+                count += lenCurrent
                 lenCurrent = htmlStream.Read(myDataBuffer, 0, 512)
 
 
@@ -165,9 +168,6 @@ req:
                 Catch ex As Exception
 
                 End Try
-                ' count includes bytes written by earlier attempts, so progress stays relative to
-                ' the whole file.
-                count += lenCurrent
 
                 Try
                     ' Example: 512000 of 1024000 bytes gives "50 %". When TotalLen is zero, the
