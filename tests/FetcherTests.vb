@@ -47,7 +47,7 @@ Public Class FetcherTests
 
     <Fact>
     Public Sub Module2EndsOnA404WithAnError()
-        Dim file As String = Hand(server.Url & "/files/missing.bin")
+        Hand(server.Url & "/files/missing.bin")
 
         Fetcher.Module2.Main(New String() {})
 
@@ -111,13 +111,15 @@ Public Class FetcherTests
                         Dim range As Match = Regex.Match(request, "Range: bytes=(\d+)-")
                         ranges.Add(range.Value)
                         Dim from As Integer = If(range.Success, CInt(range.Groups(1).Value), 0)
-                        Dim head As String = "HTTP/1.1 206 Partial Content" & vbCrLf & "Content-Length: " & (data.Length - from) & vbCrLf & vbCrLf
-                        Dim length As Integer = data.Length - from
+                        Dim head As String
+                        Dim length As Integer
                         If attempt = 1 Then
                             head = "HTTP/1.1 200 OK" & vbCrLf & "Transfer-Encoding: chunked" & vbCrLf & vbCrLf & Hex(data.Length) & vbCrLf
                             length = data.Length \ 2
                         Else
                             onDisk = New FileInfo(file).Length
+                            head = "HTTP/1.1 206 Partial Content" & vbCrLf & "Content-Length: " & (data.Length - from) & vbCrLf & vbCrLf
+                            length = data.Length - from
                         End If
                         client.GetStream().Write(Text.Encoding.ASCII.GetBytes(head), 0, head.Length)
                         client.GetStream().Write(data, from, length)

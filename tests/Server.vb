@@ -31,7 +31,7 @@ Public Class Server
                 End Function)
     End Sub
 
-    ' Writes random bytes into the file at path under the folder and returns them.
+    ' Writes random bytes into the file at relative under the folder and returns them.
     Public Function Serve(ByVal relative As String, ByVal length As Integer) As Byte()
         Dim data(length - 1) As Byte
         Call New Random().NextBytes(data)
@@ -59,7 +59,7 @@ Public Class Server
         Loop
     End Sub
 
-    ' Runs entry on a thread of its own and waits for it to return.
+    ' Runs entry on a thread of its own, as the suite runs a program.
     Public Shared Function Start(ByVal entry As ThreadStart) As Thread
         Dim runner As New Thread(entry)
         runner.SetApartmentState(ApartmentState.STA)
