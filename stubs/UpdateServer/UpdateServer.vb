@@ -34,7 +34,8 @@ Module UpdateServer
         ElseIf file.EndsWith("/") Then
             file &= "index.xml"
         End If
-        Console.WriteLine(request.HttpMethod & " " & request.RawUrl & " " & request.Headers("Range"))
+        Dim range As String = request.Headers("Range")
+        Console.WriteLine(request.HttpMethod & " " & request.RawUrl & " " & range)
         If Not IO.File.Exists(file) Then
             response.StatusCode = 404
             response.ContentLength64 = 0
@@ -42,7 +43,6 @@ Module UpdateServer
         End If
         Dim data As Byte() = IO.File.ReadAllBytes(file)
         Dim start As Integer = 0
-        Dim range As String = request.Headers("Range")
         If range IsNot Nothing AndAlso range.StartsWith("bytes=") Then
             start = CInt(range.Substring(6).TrimEnd("-"c))
             response.StatusCode = 206
