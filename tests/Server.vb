@@ -59,9 +59,11 @@ Public Class Server
         Loop
     End Sub
 
-    ' Runs entry on a thread of its own, as the suite runs a program.
+    ' Runs entry on a thread of its own, as the suite runs a program; one that never ends fails its
+    ' test without holding up the run.
     Public Shared Function Start(ByVal entry As ThreadStart) As Thread
         Dim runner As New Thread(entry)
+        runner.IsBackground = True
         runner.SetApartmentState(ApartmentState.STA)
         runner.Start()
         Return runner

@@ -12,8 +12,8 @@ Public Class UpdaterTests
     End Sub
 
     ' Hands Updater the installed version, player and language, and the server that offers the
-    ' given ones, runs it and returns the folder that it saves into.
-    Private Function Update(ByVal installed As String(), ByVal offered As String()) As String
+    ' given ones, and returns the folder that it saves into.
+    Private Function Offer(ByVal installed As String(), ByVal offered As String()) As String
         server.Write("eeemagic/versions/index.xml", Text.Encoding.UTF8.GetBytes(String.Format("<versions><version>{0}</version><pver>{1}</pver><lang>{2}</lang></versions>", offered)))
         arena.SetValue("RssServiceU", "")
         arena.SetValue("RssService", server.Url)
@@ -23,9 +23,14 @@ Public Class UpdaterTests
         arena.SetValue("Language", "en")
         Dim appData As String = Path.Combine(server.Folder, Path.GetRandomFileName())
         Environment.SetEnvironmentVariable("AppData", appData)
-
-        Run()
         Return Path.Combine(appData, "Briveria", "BRIVERIA Vibe")
+    End Function
+
+    ' Offers them and runs Updater.
+    Private Function Update(ByVal installed As String(), ByVal offered As String()) As String
+        Dim folder As String = Offer(installed, offered)
+        Run()
+        Return folder
     End Function
 
     Private Shared Sub Run()
@@ -78,6 +83,24 @@ Public Class UpdaterTests
         arena.SetValue("RssService", "")
         Run()
         Assert.Equal("4", vibe.GetValue("dlstat"))
+    End Sub
+
+    ' Files held open, as the running player holds its own, can't be replaced: their versions stay
+    ' and the update ends in dlstat 3.
+    <Fact>
+    Public Sub KeepsTheVersionsOfFilesItCannotReplace()
+        server.Serve("eeemagic/versions/winplay/2.0/ASUSVIBE.swf", 30000)
+        server.Serve("eeemagic/versions/lang/en.xml", 100)
+        Dim folder As String = Offer({"1.0", "1.0", "4"}, {"1.0", "2.0", "5"})
+        Directory.CreateDirectory(Path.Combine(folder, "lang"))
+        Using player As New FileStream(Path.Combine(folder, "ASUSVIBE.swf"), FileMode.Create, FileAccess.Write, FileShare.None),
+              language As New FileStream(Path.Combine(folder, "lang", "en.xml"), FileMode.Create, FileAccess.Write, FileShare.None)
+            Run()
+        End Using
+
+        Assert.Equal("1.0", arena.GetValue("Player"))
+        Assert.Equal("4", arena.GetValue("Lang"))
+        Assert.Equal("3", vibe.GetValue("dlstat"))
     End Sub
 
     <Fact>

@@ -119,8 +119,9 @@ Module Module1
             End Try
         Finally
             ' Waits until RespCallback has started, keeping the message pump running meanwhile.
-            ' HasRespCallback is set as the callback's first step.
-            While (HasRespCallback = False)
+            ' HasRespCallback is set as the callback's first step; a request that was never sent
+            ' (StartRun False) has no callback to wait for.
+            While (HasRespCallback = False AndAlso StartRun = True)
                 Thread.Sleep(10)
                 Application.DoEvents()
             End While
@@ -191,9 +192,20 @@ Module Module1
             Dim response As HttpWebResponse = httpRequest.EndGetResponse(ar)
 
 
-            ' TotalLen is the length the server reports for this response. ContentLength is -1
-            ' when none is sent.
-            TotalLen = response.ContentLength
+            ' A whole answer (the first one, or one to a Range that the server ignored) is written
+            ' from the start of the file, in place of an earlier file or the bytes already saved.
+            If response.StatusCode <> HttpStatusCode.PartialContent Then
+                NowLen = 0
+                If (fs Is Nothing) = False Then
+                    fs.SetLength(0)
+                ElseIf System.IO.File.Exists(SavePath) Then
+                    System.IO.File.Delete(SavePath)
+                End If
+            End If
+
+            ' TotalLen is the length of the whole file: the bytes already saved and the length the
+            ' server reports for this response. ContentLength is -1 when none is sent.
+            TotalLen = NowLen + response.ContentLength
 
             Dim respStream As Stream = response.GetResponseStream()
             state.ResponseStream = respStream
@@ -218,8 +230,9 @@ Module Module1
             If HasError = True Then
 
             Else
-                ' Holds this callback thread until ReadCallBack signals end or stop. allDone is
-                ' never reset, so once it is set, every later WaitOne returns at once.
+                ' Holds this callback thread until ReadCallBack signals end, stop or a failed
+                ' read. allDone is never reset, so once it is set, every later WaitOne returns at
+                ' once.
                 allDone.WaitOne()
             End If
         End Try
@@ -290,16 +303,16 @@ Module Module1
                     Try
                         fs.Write(Data2, 0, read)
                     Catch ex2 As Exception
-                        ' A failed write still counts the bytes read and carries on to the next
-                        ' buffer.
+                        ' A failed write is not counted, so the download ends short of TotalLen
+                        ' and is reported as failed; it carries on to the next buffer.
                         GoTo NextStep
 
                     End Try
                 Catch ex As Exception
 
                 End Try
-NextStep:
                 NowLen += read
+NextStep:
                 Dim Percent As Integer = Nothing
                 Try
                     ' The division yields a Double that is rounded into Percent, so 512 of 2048
@@ -319,8 +332,17 @@ NextStep:
                 Thread.Sleep(10)
                 Application.DoEvents()
             Else
-                ' A read of 0 bytes marks the end of the stream. The download counts as complete
-                ' only if at least TotalLen bytes arrived; otherwise the partial file is deleted.
+                ' A read of 0 bytes marks the end of the stream. The file is closed first, so that
+                ' it can be deleted. The download counts as complete only if at least TotalLen
+                ' bytes arrived; otherwise the partial file is deleted.
+                Try
+                    If (fs Is Nothing) = False Then
+                        fs.Flush()
+                        fs.Close()
+                        fs = Nothing
+                    End If
+                Catch ex4 As Exception
+                End Try
                 If NowLen >= TotalLen Then
                     Try
                         Dim regKey3 As Microsoft.Win32.RegistryKey
@@ -339,14 +361,6 @@ NextStep:
                         System.IO.File.Delete(SavePath)
                     End If
                 End If
-                Try
-                    If (fs Is Nothing) = False Then
-                        fs.Flush()
-                        fs.Close()
-                        fs = Nothing
-                    End If
-                Catch ex4 As Exception
-                End Try
                 respStream.Close()
                 allDone.Set()
             End If
@@ -364,7 +378,13 @@ NextStep:
                 regKey3.SetValue("dlstat", "3")
             Catch ex As Exception
             End Try
+            ' The broken response is closed, and the threads that wait for this transfer are let go.
+            Try
+                CType(asyncResult.AsyncState, RequestState).ResponseStream.Close()
+            Catch ex As Exception
+            End Try
             ConnEnd = True
+            allDone.Set()
         Finally
         End Try
     End Sub

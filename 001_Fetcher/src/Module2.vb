@@ -73,8 +73,8 @@ Module Module2
         Catch ex As Exception
 
         End Try
-' Every error except one whose message contains "404" jumps back here and resumes from the bytes
-' already on disk. The cancel check runs before each attempt.
+' Every error of the transfer except one whose message contains "404" jumps back here and resumes
+' from the bytes already on disk. The cancel check runs before each attempt.
 req:
 
         Try
@@ -91,7 +91,7 @@ req:
         Dim count As Long = 0
         Dim htmlStream As Stream
         Dim myWebRequet As HttpWebRequest
-        Dim myWebResponse As WebResponse
+        Dim myWebResponse As WebResponse = Nothing
         Dim lenSum As Long = 0
         Dim lenCurrent As Long = 0
 
@@ -111,7 +111,14 @@ req:
 
             End If
         Catch ex As Exception
+            ' A file that can't be opened ends the download with its error, as a 404 does.
+            Try
+                Microsoft.Win32.Registry.CurrentUser.OpenSubKey("software\briveria\BRIVERIA VIBE", True).SetValue("dlmsg", "Error:" & ex.Message)
+                Microsoft.Win32.Registry.CurrentUser.OpenSubKey("software\briveria\BRIVERIA VIBE", True).SetValue("dlstat", "3")
+            Catch ex2 As Exception
 
+            End Try
+            Exit Sub
         End Try
         Dim st As Boolean = True
         Try
@@ -122,6 +129,12 @@ req:
             End If
 
             myWebResponse = myWebRequet.GetResponse()
+            ' A server that ignores the Range sends the whole file, which then replaces the partial
+            ' data.
+            If count > 0 AndAlso CType(myWebResponse, HttpWebResponse).StatusCode <> HttpStatusCode.PartialContent Then
+                fs.SetLength(0)
+                count = 0
+            End If
 
             Try
                 If count = 0 Then
@@ -189,7 +202,7 @@ req:
         Catch ex As Exception
             Try
                 fs.Close()
-
+                myWebResponse.Close()
             Catch ex2 As Exception
             End Try
             Try

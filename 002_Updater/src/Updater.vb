@@ -143,10 +143,11 @@ Public Class Updater
                     If stat = 200 Then
                         Try
                             IO.File.Copy(targetfile, targetfile.Substring(0, targetfile.Length - 4), True)
+                            EeeStorageCommander.Handler.RegistryHandler.SetBriveriaEeeArenaValue("Player", nplayerver)
                             IO.File.Delete(targetfile)
                         Catch
+                            demand = False
                         End Try
-                        EeeStorageCommander.Handler.RegistryHandler.SetBriveriaEeeArenaValue("Player", nplayerver)
                     Else
                         Registry.CurrentUser.OpenSubKey("software\briveria\BRIVERIA VIBE", True).SetValue("dlstat", "4")
                         demand = False
@@ -190,10 +191,11 @@ Public Class Updater
                     If stat = 200 Then
                         Try
                             IO.File.Copy(targetfile, targetfile.Substring(0, targetfile.Length - 4), True)
+                            EeeStorageCommander.Handler.RegistryHandler.SetBriveriaEeeArenaValue("Lang", nlangver)
                             IO.File.Delete(targetfile)
                         Catch
+                            demand = False
                         End Try
-                        EeeStorageCommander.Handler.RegistryHandler.SetBriveriaEeeArenaValue("Lang", nlangver)
                     Else
                         Registry.CurrentUser.OpenSubKey("software\briveria\BRIVERIA VIBE", True).SetValue("dlstat", "4")
                         demand = False
