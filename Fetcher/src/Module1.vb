@@ -8,16 +8,14 @@ Imports Microsoft.Win32
 Module Module1
     Public Class RequestState
         ''' <summary>
-        ''' An upper bound of 1024 gives 1025 bytes, so each read of BUFFER_SIZE bytes fits.
+        ''' An upper bound of BUFFER_SIZE gives one byte more, so each read of BUFFER_SIZE bytes fits.
         ''' </summary>
-        Public BufferRead(1024) As Byte
+        Public BufferRead(BUFFER_SIZE) As Byte
         Public Request As HttpWebRequest = Nothing
         Public ResponseStream As Stream = Nothing
     End Class
 
     Private Const BUFFER_SIZE As Integer = 1024
-
-    Dim ByteA() As Byte
 
     Dim URL As String = ""
     Dim SavePath As String = ""
@@ -280,10 +278,7 @@ Module Module1
 
 
 
-                Dim Data2() As Byte
-                ' Data2 is the same array as BufferRead, not a copy, so the write below must
-                ' finish before the next BeginRead refills the buffer.
-                Data2 = state.BufferRead
+                ' The write below must finish before the next BeginRead refills BufferRead.
 
                 Thread.Sleep(10)
                 Application.DoEvents()
@@ -301,7 +296,7 @@ Module Module1
 
                     End Try
                     Try
-                        fs.Write(Data2, 0, read)
+                        fs.Write(state.BufferRead, 0, read)
                     Catch ex2 As Exception
                         ' A failed write is not counted, so the download ends short of TotalLen
                         ' and is reported as failed; it carries on to the next buffer.

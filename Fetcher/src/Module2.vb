@@ -152,7 +152,6 @@ req:
 
             htmlStream = myWebResponse.GetResponseStream()
             Dim myDataBuffer As Byte() = New Byte(512) {}
-            Int((lenCurrent = 0))
             lenCurrent = htmlStream.Read(myDataBuffer, 0, 512)
             Dim pert As Integer = 0
             Do While lenCurrent > 0
