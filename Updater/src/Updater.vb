@@ -20,7 +20,7 @@ Public Class Updater
 
     Private Function updateEMagic() As Boolean
         tempfolder = Environment.GetEnvironmentVariable("AppData")
-        tempfolder += "\\Briveria\\BRIVERIA Vibe"
+        tempfolder += "\Briveria\BRIVERIA Vibe"
         Registry.CurrentUser.OpenSubKey("software\briveria\BRIVERIA VIBE", True).SetValue("dlstat", "1")
         Registry.CurrentUser.OpenSubKey("software\briveria\BRIVERIA VIBE", True).SetValue("dlprogress", " ")
         Dim baseurl As String = EeeStorageCommander.Handler.RegistryHandler.GetBriveriaEeeArenaValue("RssServiceU")
@@ -45,7 +45,7 @@ Public Class Updater
 
         Dim progressbar As Boolean = False
         asusverurl = baseurl & "versions/?v=" & ver & "&p=" & pver & "&l=" & lver
-        Dim r0 As String = Obsaza.Utility.SimpleHttp.SimplyGet(asusverurl)
+        Dim versionsXml As String = Obsaza.Utility.SimpleHttp.SimplyGet(asusverurl)
 
         Dim doc As New Xml.XmlDocument
         Dim result As Boolean
@@ -54,7 +54,7 @@ Public Class Updater
         Dim demand As Boolean
         progressbar = False
         Try
-            doc.LoadXml(r0)
+            doc.LoadXml(versionsXml)
             nver = doc.GetElementsByTagName("version").Item(0).InnerText
             nplayerver = doc.GetElementsByTagName("pver").Item(0).InnerText
             nlangver = doc.GetElementsByTagName("lang").Item(0).InnerText
@@ -89,7 +89,7 @@ Public Class Updater
                     Return False
                 End Try
 
-                If stat = 200 Then
+                If stat = Obsaza.Utility.SimpleHttp.STATUS.OK Then
                     Try
                         Dim proc As New Process
                         proc.StartInfo.FileName = targetfile
@@ -140,7 +140,7 @@ Public Class Updater
                         Return False
                     End Try
 
-                    If stat = 200 Then
+                    If stat = Obsaza.Utility.SimpleHttp.STATUS.OK Then
                         Try
                             IO.File.Copy(targetfile, targetfile.Substring(0, targetfile.Length - 4), True)
                             EeeStorageCommander.Handler.RegistryHandler.SetBriveriaEeeArenaValue("Player", nplayerver)
@@ -159,7 +159,7 @@ Public Class Updater
                         IO.Directory.CreateDirectory(tempfolder + IO.Path.DirectorySeparatorChar + "lang")
                     Catch
                     End Try
-                    Dim targetfile As String = tempfolder + "" + IO.Path.DirectorySeparatorChar + "lang\" + locale + ".xml.tmp"
+                    Dim targetfile As String = tempfolder + IO.Path.DirectorySeparatorChar + "lang\" + locale + ".xml.tmp"
                     Try
                         IO.File.Delete(targetfile)
                     Catch
@@ -188,7 +188,7 @@ Public Class Updater
                     End If
 
 
-                    If stat = 200 Then
+                    If stat = Obsaza.Utility.SimpleHttp.STATUS.OK Then
                         Try
                             IO.File.Copy(targetfile, targetfile.Substring(0, targetfile.Length - 4), True)
                             EeeStorageCommander.Handler.RegistryHandler.SetBriveriaEeeArenaValue("Lang", nlangver)
